@@ -1,0 +1,3 @@
+Public Class clsTvEpisode
+
+End Class

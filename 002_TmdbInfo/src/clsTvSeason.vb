@@ -1,0 +1,3 @@
+Public Class clsTvSeason
+
+End Class

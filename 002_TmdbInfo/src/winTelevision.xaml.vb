@@ -1,0 +1,7 @@
+Imports TMDbLib.Client
+Imports TMDbLib.Objects.Search
+Imports TMDbLib.Objects.TvShows
+
+Public Class winTelevision
+
+End Class
