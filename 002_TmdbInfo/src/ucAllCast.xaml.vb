@@ -89,7 +89,7 @@ Public Class ucAllCast
 
             m_DetailTV = DetailTV
 
-            Await Threading.Tasks.Task.Run(Sub()
+            Await Task.Run(Sub()
 
                                                InitializeTable()
 

@@ -93,7 +93,7 @@ Public Class ucAllCrew
 
         Try
 
-            Await Threading.Tasks.Task.Run(Sub()
+            Await Task.Run(Sub()
 
                                                InitializeTable()
 

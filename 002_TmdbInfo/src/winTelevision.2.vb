@@ -202,7 +202,7 @@ Partial Public Class winTelevision
           Dim Birthdate As Date = person.Birthday.Value
           Dim BirthYear As String = Birthdate.Year
 
-          For Each Year In BY.BirthYears
+          For Each Year As String In BY.BirthYears
             If Year.StartsWith(BirthYear) Then
               strYear = BirthYear
               Exit For
