@@ -17,7 +17,7 @@ Class MainWindow
     ''' This is the per-user roaming application data folder, and LoadData creates it when it is
     ''' missing.
     ''' </summary>
-    Private m_DataPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Solnovia Ixvaza\TmdbInfo2")
+    Private m_DataPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "PellaRa\TmdbInfo2")
     Private m_JobTable As DataTable
 
     Private Sub AddNewMapping()

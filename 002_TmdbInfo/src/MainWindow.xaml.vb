@@ -16,7 +16,7 @@ Class MainWindow
     Private GridStatus As String = String.Empty
 
     Private m_AppDataPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
-                                                   "Example Author\TmdbInfo2")
+                                                   "PellaRa\TmdbInfo2")
 
     Sub New()
 
@@ -414,7 +414,6 @@ Class MainWindow
             g_ByData.Initialize()
 
             clsSelection.InitiateSelector(cboSearchMode)
-            cboSearchType.SelectedIndex = clsSettings.SearchType
 
             For ix = 0 To cboSearchMode.Items.Count - 1
 
@@ -441,6 +440,7 @@ Class MainWindow
             Dim cboCompany As New ComboBoxItem
             cboCompany.Content = cCompany
             cboSearchType.Items.Add(cboCompany)
+            cboSearchType.SelectedIndex = clsSettings.SearchType
 
             clsMovieSearch.Initialize()
             AddHandler clsMovieSearch.SearchDone, AddressOf Me.SearchDone

@@ -126,7 +126,7 @@ Public Class winCountries
     Private Sub winCountries_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
             ' Initialize the where we look for settings, etc.
-            m_DataPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Solnovia Ixvaza\TmdbInfo2")
+            m_DataPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "PellaRa\TmdbInfo2")
             If File.Exists(Path.Combine(m_DataPath, cSelectedCountries)) Then
                 ' Load saved countries
                 LoadSavedCountries()

@@ -41,7 +41,7 @@ Public Class clsTvSearch
     Private Shared Function ExcludedByGenre(Show As SearchTv) As Boolean
         Dim Exclude As Boolean = False
         For Each gID As Integer In Show.GenreIds
-            Dim g As String = clsGenres.GetMovieGenreByID(gID)
+            Dim g As String = clsGenres.GetTvGenreByID(gID)
             If clsGenres.ExcludedTvGenres.ContainsKey(g) Then
                 Exclude = True
             End If

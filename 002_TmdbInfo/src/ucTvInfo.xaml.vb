@@ -155,6 +155,22 @@ Public Class ucTvInfo
 
   End Sub
 
+  Private Sub hlink_Click(sender As Object, e As RoutedEventArgs) Handles hlink.Click
+
+    Try
+
+      Dim Target As Uri = Nothing
+      If Uri.TryCreate(txtHomepage.Text, UriKind.Absolute, Target) AndAlso
+         (Target.Scheme = Uri.UriSchemeHttp OrElse Target.Scheme = Uri.UriSchemeHttps) Then
+        Process.Start(Target.AbsoluteUri)
+      End If
+
+    Catch ex As Exception
+      ShowError(ex)
+    End Try
+
+  End Sub
+
   Private Sub Keywords()
 
     Try

@@ -71,6 +71,15 @@ Public Class winCompany
 		End Try
 	End Sub
 
+	Private Sub cmnuCopyCast_Click(sender As Object, e As RoutedEventArgs) Handles cmnuCopyCast.Click
+		Try
+			Input.ApplicationCommands.Copy.Execute(Nothing, grdTitles)
+
+		Catch ex As Exception
+			clsError.ShowError(ex)
+		End Try
+	End Sub
+
 	Private Sub grdTitles_AutoGeneratingColumn(sender As Object, e As Windows.Controls.DataGridAutoGeneratingColumnEventArgs) Handles grdTitles.AutoGeneratingColumn
 		Try
 			If CStr(e.Column.Header) = cID Then e.Column.Visibility = Windows.Visibility.Collapsed
