@@ -129,8 +129,10 @@ Class MainWindow
             If File.Exists(m_DataFile) Then
                 Dim json As String = File.ReadAllText(m_DataFile)
                 ' The table from the file replaces the empty one, including its columns, and
-                ' without a file the empty table stays.
+                ' without a file the empty table stays. An empty table is saved as [], which
+                ' reads back without columns, so they are created again.
                 m_JobTable = JsonConvert.DeserializeObject(Of DataTable)(json)
+                If m_JobTable.Columns.Count = 0 Then InitializeDataTable()
             End If
             m_JobTable.DefaultView.Sort = String.Format("{0} ASC, {1} ASC", cDepartment, cJob)
             grdJobs.ItemsSource = m_JobTable.DefaultView
@@ -170,7 +172,8 @@ Class MainWindow
 
     Private Sub Save()
         Try
-            ' The whole table is written with its column names so that LoadData can rebuild it.
+            ' The table is written with its column names, except when it has no rows; LoadData
+            ' creates the columns again then.
             Dim json As String = JsonConvert.SerializeObject(m_JobTable)
             File.WriteAllText(m_DataFile, json)
         Catch ex As Exception

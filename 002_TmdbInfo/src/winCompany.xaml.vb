@@ -226,7 +226,8 @@ Public Class winCompany
 				End If
 			End If
 
-			DiscoverMovies(1)
+			' A network has no movies, and AddCount writes the header on its second call.
+			If m_IsNetwork Then AddCount(0) Else DiscoverMovies(1)
 			DiscoverTelevision(1)
 
 			Dim dv As DataView = m_Table.DefaultView
@@ -293,7 +294,11 @@ Public Class winCompany
 			Dim lTvShows As SearchContainer(Of SearchTv)
 
 			Dim lList() As Integer = {m_ID}
-			lTvShows = Await modCommon.g_Client.DiscoverTvShowsAsync.WhereCompaniesInclude(lList).Query(PageNum)
+			If m_IsNetwork Then
+				lTvShows = Await modCommon.g_Client.DiscoverTvShowsAsync.WhereNetworksInclude(lList).Query(PageNum)
+			Else
+				lTvShows = Await modCommon.g_Client.DiscoverTvShowsAsync.WhereCompaniesInclude(lList).Query(PageNum)
+			End If
 
 			For i As Integer = 0 To lTvShows.Results.Count - 1
 				Dim lTv As SearchTv = lTvShows.Results(i)

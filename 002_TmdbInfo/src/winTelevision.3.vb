@@ -145,7 +145,7 @@ Partial Public Class winTelevision
           '
           ' Prescreening - Flag matched Credited name
           '
-          If sName = m_SearchedPerson OrElse sCommon = m_SearchedPerson Then
+          If Not m_SearchedPerson = String.Empty AndAlso (sName = m_SearchedPerson OrElse sCommon = m_SearchedPerson) Then
             m_Credit = sCommon
             PreScreenFlagSeason(SeasonNumber)
           End If
@@ -239,7 +239,7 @@ Partial Public Class winTelevision
         '
         ' Prescreening - Flag matched Credited name
         '
-        If sName = m_SearchedPerson OrElse sCommon = m_SearchedPerson Then
+        If Not m_SearchedPerson = String.Empty AndAlso (sName = m_SearchedPerson OrElse sCommon = m_SearchedPerson) Then
           m_Credit = sCommon
           PreScreenFlagSeason(SeasonNumber)
         End If
@@ -558,7 +558,6 @@ Partial Public Class winTelevision
       ' Check for Prescreen - 
       '
       If Not m_SearchedPerson = String.Empty Then
-        m_PreScreening = clsSettings.PreScreen      ' Flag check box 
         If m_PreScreening Then
           txtName.Visibility = Visibility.Visible
           lstSeasons.IsEnabled = False
