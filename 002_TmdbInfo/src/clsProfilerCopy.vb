@@ -19,7 +19,7 @@ Public Class clsProfilerCopy
             m_Title = Title
 
             If g_MapDataTable Is Nothing Then
-                g_MapDataTable = JsonConvert.DeserializeObject(Of DataTable)(File.ReadAllText(g_MapDataFile))
+                g_MapDataTable = ReadMapData()
             End If
 
             CastData = BuildCastData(CastTable)
@@ -64,7 +64,7 @@ Public Class clsProfilerCopy
             m_Title = Title
 
             If g_MapDataTable Is Nothing Then
-                g_MapDataTable = JsonConvert.DeserializeObject(Of DataTable)(File.ReadAllText(g_MapDataFile))
+                g_MapDataTable = ReadMapData()
             End If
 
             CrewData = BuildCrewData(CrewTable)

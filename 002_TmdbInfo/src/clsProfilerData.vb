@@ -80,7 +80,7 @@ Public Class clsProfilerData
             'Get Department and Job
             If g_MapDataTable Is Nothing Then
 
-                g_MapDataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(File.ReadAllText(g_MapDataFile))
+                g_MapDataTable = ReadMapData()
 
             End If
 

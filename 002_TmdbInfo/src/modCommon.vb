@@ -11,6 +11,15 @@ Module modCommon
     Public g_MapDataFile As String = String.Empty
     Public g_MapDataTable As DataTable
 
+    ''' <summary>
+    ''' Reads the job map. JobMap saves an empty map as [], which reads back without columns, so
+    ''' they are created again.
+    ''' </summary>
+    Public Function ReadMapData() As DataTable
+        Dim Table As DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(IO.File.ReadAllText(g_MapDataFile))
+        If Table.Columns.Count = 0 Then Table.Columns.AddRange({New DataColumn("Department"), New DataColumn("Job"), New DataColumn("CreditType"), New DataColumn("CreditSubType")})
+        Return Table
+    End Function
 
     Public Sub Bugger(ByVal Data As String)
 

@@ -521,8 +521,7 @@ Public Class winMovie
 
     Try
 
-      Dim jsontext = File.ReadAllText(g_MapDataFile)
-      InitializeJobTable = JsonConvert.DeserializeObject(Of DataTable)(jsontext)
+      InitializeJobTable = ReadMapData()
 
     Catch ex As Exception
       clsError.ShowError(ex)

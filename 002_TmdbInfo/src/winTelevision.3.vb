@@ -166,7 +166,7 @@ Partial Public Class winTelevision
     ' Get Map Data File
     '
     If g_MapDataTable Is Nothing Then
-      g_MapDataTable = JsonConvert.DeserializeObject(Of DataTable)(File.ReadAllText(g_MapDataFile))
+      g_MapDataTable = ReadMapData()
     End If
 
     Try
