@@ -48,11 +48,12 @@ Public Class winEditName
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         Try
-            ' Save changes
+            ' Save changes; a birth year that is no number stops here, before the row changes,
+            ' and the dialog stays open.
+            m_Row(cBirthYear) = CInt(txtBirtYear.Text)
             m_Row(cFname) = txtFirstName.Text
             m_Row(cMname) = txtMiddleName.Text
             m_Row(cLName) = txtLastName.Text
-            m_Row(cBirthYear) = CInt(txtBirtYear.Text)
             m_Row(cCredAs) = txtCreditedAs.Text
             If Not m_IsCrew Then
                 If m_IsTV Then
@@ -65,10 +66,10 @@ Public Class winEditName
             If CInt(txtBirtYear.Text) > 0 Then BC = "B"
             If txtCreditedAs.Text.Trim <> String.Empty Then BC &= "C"
             m_Row(cBC) = BC
+            DialogResult = True
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
-        DialogResult = True
     End Sub
 
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click

@@ -82,7 +82,7 @@ Public Class clsProfilerCopy
 
         Try
 
-            Credit = Tag & "=""" & Data.Replace(Chr(34), "&quot;") & Chr(34) & " "
+            Credit = Tag & "=""" & XmlEscape(Data) & Chr(34) & " "
 
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -90,6 +90,13 @@ Public Class clsProfilerCopy
 
         Return Credit
 
+    End Function
+
+    ''' <summary>
+    ''' Escapes the characters that XML text and attribute values cannot hold as they are.
+    ''' </summary>
+    Private Shared Function XmlEscape(Data As String) As String
+        Return Data.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace(Chr(34), "&quot;")
     End Function
 
     Private Shared Function BuildCastData(casttable As DataTable) As String
@@ -107,13 +114,13 @@ Public Class clsProfilerCopy
 
             xml.AppendLine("<?xml version=""1.0"" encoding=""ISO-8859-1""?>")
             xml.AppendLine("<CastInformation>")
-            xml.AppendLine($"<Title>{m_Title.Replace(Chr(34), "&quot;")}</Title>")
+            xml.AppendLine($"<Title>{XmlEscape(m_Title)}</Title>")
             xml.AppendLine("<Actors>")
 
             For Each Row As DataRow In casttable.Rows
 
                 If Row("Fname") = "EPISODE" Then
-                    xml.AppendLine(String.Format(cEp, Row("Mname")))
+                    xml.AppendLine(String.Format(cEp, XmlEscape(Row("Mname").ToString())))
                 ElseIf Row("Fname").ToString() <> String.Empty Then
 
                     Credit = Row("Role").ToString()
@@ -162,7 +169,7 @@ Public Class clsProfilerCopy
 
             xml.AppendLine("<?xml version=""1.0"" encoding=""ISO-8859-1""?>")
             xml.AppendLine("<CrewInformation>")
-            xml.AppendLine($"<Title>{m_Title.Replace(Chr(34), "&quot;")}</Title>")
+            xml.AppendLine($"<Title>{XmlEscape(m_Title)}</Title>")
             xml.AppendLine("<Credits>")
             n = -1
 
@@ -171,7 +178,7 @@ Public Class clsProfilerCopy
                 n += 1
 
                 If Row("Fname") = "EPISODE" Then
-                    xml.AppendLine(String.Format(cEp, Row("Mname")))
+                    xml.AppendLine(String.Format(cEp, XmlEscape(Row("Mname").ToString())))
                 ElseIf Not IsDBNull(Row("Role")) Then
 
                     credit = CStr(Row.Item("Role"))

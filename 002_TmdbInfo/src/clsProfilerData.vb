@@ -295,7 +295,7 @@ Public Class clsProfilerData
 
         End Try
 
-        Return Result.ToString
+        Return Result.ToString.Replace("&", "&amp;").Replace("&amp;quot;", "&quot;")
 
     End Function
 
@@ -322,7 +322,7 @@ Public Class clsProfilerData
 
         End Try
 
-        Return Result.ToString
+        Return Result.ToString.Replace("&", "&amp;").Replace("&amp;quot;", "&quot;")
 
     End Function
 
@@ -444,7 +444,7 @@ Public Class clsProfilerData
 
                 End If
 
-                TvCast.AppendLine($"<Divider Caption = ""{Title}"" Type=""Episode""/>")
+                TvCast.AppendLine($"<Divider Caption = ""{Title.Replace("&", "&amp;").Replace("""", "&quot;")}"" Type=""Episode""/>")
 
                 If CopyCast Then
                     TvCast.Append(GetSeasonCast(ShowID:=CStr(Show.Id), SeasonNumber:=Season.SeasonNumber))
@@ -676,14 +676,14 @@ Public Class clsProfilerData
             If IsCast Then
                 TvCrew.AppendLine("<CastInformation>")
 
-                TvCrew.AppendLine($"<Title>{Title.Replace("""", "&quot;")}</Title>")
+                TvCrew.AppendLine($"<Title>{Title.Replace("&", "&amp;").Replace("""", "&quot;")}</Title>")
 
                 TvCrew.AppendLine("<Actors>")
 
             Else
                 TvCrew.AppendLine("<CrewInformation>")
 
-                TvCrew.AppendLine($"<Title>{Title.Replace("""", "&quot;")}</Title>")
+                TvCrew.AppendLine($"<Title>{Title.Replace("&", "&amp;").Replace("""", "&quot;")}</Title>")
 
                 TvCrew.AppendLine("<Credits>")
 

@@ -65,6 +65,7 @@ Public Class clsTvData
             RaiseEvent ShowDataCollected(Not g_Abort)
         Catch ex As Exception
             clsError.ShowError(ex)
+            RaiseEvent ShowDataCollected(False)
         End Try
     End Sub
 

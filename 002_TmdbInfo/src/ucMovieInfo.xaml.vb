@@ -62,7 +62,7 @@ Public Class ucMovieInfo
             Process.Start("https://letterboxd.com/films/")
             AutoItX.Sleep(clsSettings.LetterboxdDelay)
             AutoItX.Send("{TAB 11}", 0)
-            AutoItX.Send(Title, 0)
+            AutoItX.Send(Title, 1)
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -100,7 +100,7 @@ Public Class ucMovieInfo
     Private Sub Homepage()
         Try
             If m_DetailMovie.Homepage IsNot Nothing AndAlso m_DetailMovie.Homepage <> String.Empty Then
-                hlink.NavigateUri = New Uri(m_DetailMovie.Homepage)
+                hlink.NavigateUri = New Uri(m_DetailMovie.Homepage, UriKind.RelativeOrAbsolute)
                 txtHomepage.Text = m_DetailMovie.Homepage
             Else
                 gbHomepage.Visibility = Visibility.Collapsed

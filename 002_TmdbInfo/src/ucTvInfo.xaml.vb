@@ -145,7 +145,7 @@ Public Class ucTvInfo
       If m_Info.Homepage Is Nothing OrElse m_Info.Homepage = String.Empty Then
         txtHomepage.Visibility = Windows.Visibility.Collapsed
       Else
-        hlink.NavigateUri = New Uri(m_Info.Homepage)
+        hlink.NavigateUri = New Uri(m_Info.Homepage, UriKind.RelativeOrAbsolute)
         txtHomepage.Text = m_Info.Homepage
       End If
 

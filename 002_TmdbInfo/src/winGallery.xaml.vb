@@ -57,11 +57,10 @@ Public Class winGallery
         End Try
     End Sub
 
-    Private Sub DisplayImage(bitmap As BitmapImage)
+    Private Sub DisplayImage(bitmap As BitmapImage, ic As Integer)
         Dispatcher.Invoke(Sub()
                               Try
                                   ' Logic that uses bitmap goes here
-                                  Dim ic = wrpImages.Children.Count
                                   If ic < m_DataList.Count - 1 Then
                                       txtInfo.Text = $"Loading image {ic + 1} of {m_DataList.Count}."
                                   Else
@@ -258,10 +257,10 @@ Public Class winGallery
                 txtInfo.Text = "No images available."
             Else
                 ' Asynchronously fetch and display images
-                For Each url In imageUrls
-                    Dim bitmap = Await DownloadImageAsync(url)
+                For ix As Integer = 0 To imageUrls.Count - 1
+                    Dim bitmap = Await DownloadImageAsync(imageUrls(ix))
                     If bitmap IsNot Nothing Then
-                        DisplayImage(bitmap)
+                        DisplayImage(bitmap, ix)
                     End If
                 Next
             End If

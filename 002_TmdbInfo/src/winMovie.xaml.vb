@@ -352,11 +352,8 @@ Public Class winMovie
       For Each drow As DataRow In m_CastDataTable.Rows
         Dim id = CStr(drow(cID))
         Dim person = g_Client.GetPersonAsync(CInt(id)).Result
-        If person.ProfilePath IsNot Nothing Then
-          drow(cHasPic) = True
-        Else
-          drow(cHasPic) = False
-        End If
+        ' The request runs on the worker; the bound row is written on the window's thread.
+        Dispatcher.Invoke(Sub() drow(cHasPic) = (person.ProfilePath IsNot Nothing))
       Next
     Catch ex As Exception
       clsError.ShowError(ex)
@@ -368,11 +365,8 @@ Public Class winMovie
       For Each drow As DataRow In m_CrewDataTable.Rows
         Dim id = CStr(drow(cID))
         Dim person = g_Client.GetPersonAsync(CInt(id)).Result
-        If person.ProfilePath IsNot Nothing Then
-          drow(cHasPic) = True
-        Else
-          drow(cHasPic) = False
-        End If
+        ' The request runs on the worker; the bound row is written on the window's thread.
+        Dispatcher.Invoke(Sub() drow(cHasPic) = (person.ProfilePath IsNot Nothing))
       Next
     Catch ex As Exception
       clsError.ShowError(ex)

@@ -379,7 +379,7 @@ Public Class winPerson
             If Not Person.Biography Is Nothing Then txtBiography.Text = Person.Biography
             If Not Person.Homepage Is Nothing AndAlso
                Not Person.Homepage = String.Empty Then
-                hlink.NavigateUri = New Uri(Person.Homepage)
+                hlink.NavigateUri = New Uri(Person.Homepage, UriKind.RelativeOrAbsolute)
                 txtHomepage.Text = Person.Homepage
             Else
                 gbHomePage.Visibility = Visibility.Collapsed

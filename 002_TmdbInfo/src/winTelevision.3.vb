@@ -577,7 +577,7 @@ Partial Public Class winTelevision
       '
       ' Show Title (Year)
       '
-      txtTitle.Text = $"{DetailTV.Name} ({DetailTV.FirstAirDate.Value.Year})"
+      txtTitle.Text = $"{DetailTV.Name} ({If(DetailTV.FirstAirDate.HasValue, CStr(DetailTV.FirstAirDate.Value.Year), "year unknown")})"
 
       '
       ' Show IMDB link and enable middle mouse
