@@ -192,7 +192,7 @@ Public Class clsParser
 
     Public Shared Sub SetIrregular(FullName As String, FirstName As String, MiddleName As String, LastName As String)
         Try
-            If NameIsIrregular(FullName) Then
+            If NameIsIrregular(FullName.Trim) Then
                 Dim row As DataRow = dt_Irregulars.Select(String.Format("FullName = '{0}'", FullName.Trim.Replace("'", "''")))(0)
                 row("FirstName") = FirstName.Trim
                 row("MiddleName") = MiddleName.Trim

@@ -211,14 +211,15 @@ Public Class clsProfilerData
 
         Dim IsRunning As Boolean = False
         Try
-            Dim RegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\PellaRa\CastCrewCheck")
-            If Not RegKey Is Nothing Then
-                Dim Installed As String = CStr(RegKey.GetValue("InstallVersion", "0.0.0.0"))
-                If New Version(Installed) >= New Version("3.1.1") Then
-                    IsRunning = Process.GetProcessesByName("CastCrewCheck").Count > 0
-                End If
+            Using RegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\PellaRa\CastCrewCheck")
+                If Not RegKey Is Nothing Then
+                    Dim Installed As String = CStr(RegKey.GetValue("InstallVersion", "0.0.0.0"))
+                    If New Version(Installed) >= New Version("3.1.1") Then
+                        IsRunning = Process.GetProcessesByName("CastCrewCheck").Count > 0
+                    End If
 
-            End If
+                End If
+            End Using
 
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -558,7 +559,7 @@ Public Class clsProfilerData
                 ' Prefixes the episode number unless the name already starts with it. Episode 3
                 ' "Pilot" becomes "3. Pilot", and "3. Pilot" is left as is.
                 Dim firstPart As String = $"{Episode.EpisodeNumber}."
-                Dim line As String = Episode.Name
+                Dim line As String = Episode.Name.Replace("""", "&quot;")
                 If Not line.StartsWith(firstPart) Then
                     line = $"{firstPart} {line}"
 
@@ -609,7 +610,7 @@ Public Class clsProfilerData
 
             For Each Episode As TMDbLib.Objects.Search.TvSeasonEpisode In Season.Episodes
                 Dim firstPart As String = $"{Episode.EpisodeNumber}."
-                Dim line As String = Episode.Name
+                Dim line As String = Episode.Name.Replace("""", "&quot;")
                 If Not line.StartsWith(firstPart) Then
                     line = $"{firstPart} {line}"
 

@@ -88,11 +88,11 @@ Public Class clsTvData
                     SeasonID = Season.Id
                     SeasonName = Season.Name
                     NumEpisodes = Season.Episodes.Count
-                    ' Each position from 1 to Count is also requested as that episode's number.
+                    ' Each episode is requested by its own number, which need not be its position.
                     For i As Integer = 1 To Season.Episodes.Count
                         RaiseEvent StartedEpisode(i, NumEpisodes)
                         Dim E As New clsEpisode
-                        E.Run(ShowID, SeasonNr, i, SearchedPerson)
+                        E.Run(ShowID, SeasonNr, Season.Episodes(i - 1).EpisodeNumber, SearchedPerson)
                         ' An episode whose credits were cut off by an abort is dropped here.
                         If g_Abort Then Exit For
                         If E.EpisodeID <> String.Empty Then

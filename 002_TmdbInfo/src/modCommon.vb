@@ -31,20 +31,21 @@ Module modCommon
     Public Function CastCrewCheckRunning() As Boolean
         Dim Ret As Boolean = False
         Try
-            Dim rk As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Example Developer\CastCrewCheck")
-            If Not rk Is Nothing Then
-                Dim s As String = rk.GetValue("InstallVersion", "0.0.0.0")
-                Dim v As Version = New Version(s)
+            Using rk As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Example Developer\CastCrewCheck")
+                If Not rk Is Nothing Then
+                    Dim s As String = rk.GetValue("InstallVersion", "0.0.0.0")
+                    Dim v As Version = New Version(s)
 
 
-                If v >= New Version("3.1.1") Then
-                    Dim ps = Process.GetProcessesByName("CastCrewCheck")
+                    If v >= New Version("3.1.1") Then
+                        Dim ps = Process.GetProcessesByName("CastCrewCheck")
 
-                    If ps.Count > 0 Then
-                        Ret = True
+                        If ps.Count > 0 Then
+                            Ret = True
+                        End If
                     End If
                 End If
-            End If
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
 

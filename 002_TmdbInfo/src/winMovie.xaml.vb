@@ -182,6 +182,8 @@ Public Class winMovie
     CheckMatch = False
 
     Try
+      ' Without a job map (its file missing or unreadable) nothing matches.
+      If m_JobTable Is Nothing Then Exit Function
       Dim newjob = job.Replace("'", "''")
       CheckMatch = m_JobTable.Select(String.Format("Department = '{0}' AND Job = '{1}'", department, newjob)).Count > 0
     Catch ex As Exception

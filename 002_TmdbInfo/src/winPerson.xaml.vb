@@ -310,7 +310,7 @@ Public Class winPerson
             Next
 
             If Not FoundValue Then
-                grdTitles.ScrollIntoView(grdTitles.Items(0))
+                If grdTitles.Items.Count > 0 Then grdTitles.ScrollIntoView(grdTitles.Items(0))
                 grdTitles.SelectedIndex = -1
                 txtClose.Background = Brushes.OrangeRed
             End If

@@ -57,11 +57,11 @@ Partial Public Class winTelevision
       If grdCast.SelectedIndex < 0 Then Return
       If grdCast.SelectedItem Is Nothing Then Return
 
-      Dim Topper = Me.Topmost
-      Me.Topmost = False
-
       Dim drv As DataRowView = grdCast.SelectedItem
       If Not drv.Row(cPersonID) = String.Empty Then
+
+        Dim Topper = Me.Topmost
+        Me.Topmost = False
 
         Dim iRow_ID = CInt(drv.Row(cRowID))
 
@@ -100,11 +100,11 @@ Partial Public Class winTelevision
       If grdCrew.SelectedIndex < 0 Then Return
       If grdCrew.SelectedItem Is Nothing Then Return
 
-      Dim Topper = Me.Topmost
-      Me.Topmost = False
-
       Dim drv As DataRowView = grdCrew.SelectedItem
       If Not drv.Row(cPersonID) = String.Empty Then
+
+        Dim Topper = Me.Topmost
+        Me.Topmost = False
 
         Dim iRow_ID = CInt(drv.Row(cRowID))
 
