@@ -9,10 +9,6 @@ Imports TMDbLib.Objects.TvShows
 
 Partial Public Class winTelevision
 
-#Region "Private Members"
-
-#End Region ' Private Members
-
   Private Async Sub LoadDataTables()
 
     Try
@@ -179,10 +175,6 @@ Partial Public Class winTelevision
     End Try
 
   End Sub
-
-#Region "Private Methods"
-
-#End Region ' Private Methods
 
 #Region "Private Subs"
 
