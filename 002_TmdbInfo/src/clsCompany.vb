@@ -59,8 +59,7 @@ Public Class clsCompany
                             Dim comp As SearchCompany = searchRes.Results(PageIndex)
                             Selected = clsSelection.Selected(comp.Name, SearchArg, Selector)
                             If Selected = True Then
-                                Dim s As String = comp.Id
-                                Dim co As TMDbLib.Objects.Companies.Company = g_Client.GetCompanyAsync(s, TMDbLib.Objects.Companies.CompanyMethods.Movies).Result
+                                Dim co As TMDbLib.Objects.Companies.Company = g_Client.GetCompanyAsync(comp.Id, TMDbLib.Objects.Companies.CompanyMethods.Movies).Result
 
                                 Dim NewRow As DataRow = m_DataTable.NewRow
                                 With co

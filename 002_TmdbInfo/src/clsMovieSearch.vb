@@ -88,7 +88,7 @@ Public Class clsMovieSearch
 
     Public Shared Async Sub Search(TitlePart As String, Selector As clsSelection.eSelector)
         Try
-            Dim taskSuccess As Boolean = False
+            Dim Selected As Boolean = False
             g_Abort = False
             m_DataTable.Rows.Clear()
             TitlePart = TitlePart.ToLower
@@ -105,21 +105,18 @@ Public Class clsMovieSearch
 
                             Dim Movie As SearchMovie = container.Results(SearchHitCount)
                             Dim StrMovie As String = Movie.Title.ToLower
-                            Dim StrTranslatedMovie As String = Movie.OriginalTitle.ToLower
-                            Dim Year As Integer
-                            If Movie.ReleaseDate Is Nothing = False Then Year = Movie.ReleaseDate.Value.Year
 
                             'Test the best match
-                            taskSuccess = clsSelection.Selected(StrMovie, TitlePart, Selector, Movie.OriginalTitle)
-                            If ExcludedByGenre(Movie) Then taskSuccess = False
+                            Selected = clsSelection.Selected(StrMovie, TitlePart, Selector, Movie.OriginalTitle)
+                            If ExcludedByGenre(Movie) Then Selected = False
 
                             'Note this code regarding adult movies!
                             If Movie.Adult = True AndAlso clsSettings.AllowAdultTitles = False Then
-                                taskSuccess = False
+                                Selected = False
                             End If
 
                             'Add movie to datatable:
-                            If (taskSuccess = True) Then
+                            If (Selected = True) Then
                                 Dim result As Movie = g_Client.GetMovieAsync(Movie.Id, cMovieMethods, Nothing).Result
                                 If result Is Nothing = False Then
                                     Dim ProdYear As Integer = 0

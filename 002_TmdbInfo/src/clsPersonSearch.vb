@@ -50,7 +50,6 @@ Public Class clsPersonSearch
             Await Task.Run(Sub()
 
                                Dim NewRow As DataRow
-                               Dim dID As String = String.Empty
                                Dim Found As Boolean
 
                                For page As Integer = 1 To 40
@@ -68,8 +67,7 @@ Public Class clsPersonSearch
 
                                        If Found Then
 
-                                           dID = CStr(item.Id)
-                                           Dim foundPerson As Person = g_Client.GetPersonAsync(dID).Result
+                                           Dim foundPerson As Person = g_Client.GetPersonAsync(item.Id).Result
                                            Dim BirthYear As Integer = 0
 
                                            If foundPerson.Birthday.HasValue Then

@@ -158,11 +158,10 @@ Public Class clsProfilerCopy
     Private Shared Function BuildCrewData(crewtable As DataTable) As String
 
         Dim xml As New StringBuilder
-        Dim n As Integer
         Dim CrewCredit As String
         Const cEp As String = "<Divider Caption=""{0}"" Type=""Episode""/>"
         Dim credit As String
-        Dim Separator As String
+        Dim Filter As String
         Dim count As Integer
 
         Try
@@ -171,11 +170,8 @@ Public Class clsProfilerCopy
             xml.AppendLine("<CrewInformation>")
             xml.AppendLine($"<Title>{XmlEscape(m_Title)}</Title>")
             xml.AppendLine("<Credits>")
-            n = -1
 
             For Each Row As DataRow In crewtable.Rows
-
-                n += 1
 
                 If Row("Fname") = "EPISODE" Then
                     xml.AppendLine(String.Format(cEp, XmlEscape(Row("Mname").ToString())))
@@ -191,8 +187,8 @@ Public Class clsProfilerCopy
                         credit = credit.Replace("´", "''")
                     End If
 
-                    Separator = String.Format("Job = '{0}'", credit)
-                    count = g_MapDataTable.Select(Separator).Count
+                    Filter = String.Format("Job = '{0}'", credit)
+                    count = g_MapDataTable.Select(Filter).Count
 
                     If count = 1 Then
                         xml.Append("<Credit ")
@@ -228,9 +224,9 @@ Public Class clsProfilerCopy
 
         Try
             Dim Rows As DataRow()
-            Dim Separator As String = String.Format("Job = '{0}'", Job)
+            Dim Filter As String = String.Format("Job = '{0}'", Job)
 
-            Rows = g_MapDataTable.Select(Separator)
+            Rows = g_MapDataTable.Select(Filter)
 
             Dim CreditType As String = String.Empty
             Dim JobType As String = String.Empty

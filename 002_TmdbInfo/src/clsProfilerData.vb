@@ -75,7 +75,7 @@ Public Class clsProfilerData
     ''' </summary>
     Private Function FormatCrew(crewMember As TMDbLib.Objects.General.Crew) As String
 
-        Dim CastResult As String = String.Empty
+        Dim CrewResult As String = String.Empty
         Try
             'Get Department and Job
             If g_MapDataTable Is Nothing Then
@@ -104,8 +104,7 @@ Public Class clsProfilerData
                     ' g_ByData.
                     Dim CrewData As TMDbLib.Objects.People.Person = g_Client.GetPersonAsync(crewMember.Id).Result
                     If CrewData.Birthday.HasValue Then
-                        Dim tmp = CrewData.Birthday.Value
-                        Dim SearchString As String = CStr(tmp.Year)
+                        Dim SearchString As String = CStr(CrewData.Birthday.Value.Year)
 
                         For Each item As String In Result.BirthYears
                             If item.StartsWith(SearchString) Then
@@ -129,7 +128,7 @@ Public Class clsProfilerData
                 lSB.Append(String.Format("CreditSubtype=""{0}"" ", CreditSubType))
                 lSB.Append("CreditedAs=""""/>")
 
-                CastResult = lSB.ToString
+                CrewResult = lSB.ToString
 
             End If
 
@@ -138,7 +137,7 @@ Public Class clsProfilerData
 
         End Try
 
-        Return CastResult
+        Return CrewResult
 
     End Function
 
@@ -333,13 +332,12 @@ Public Class clsProfilerData
         Try
 
             Dim IsVoice As Boolean = False
-            Dim IsCredited As Boolean = False
-            ' IsCredited is written to the Uncredited attribute, so True means the role was
-            ' uncredited. "(uncredited)" is stripped before the voice checks. That lets "Narrator
+            Dim IsUncredited As Boolean = False
+            ' "(uncredited)" is stripped before the voice checks. That lets "Narrator
             ' (voice) (uncredited)" give Role "Narrator" with both flags true.
             Dim Role As String = castMember.Character.Replace("""", "&quot;")
             If Role.Trim.EndsWith("(uncredited)") Then
-                IsCredited = True
+                IsUncredited = True
                 Role = Role.Replace("(uncredited)", "").Trim
             End If
 
@@ -361,8 +359,7 @@ Public Class clsProfilerData
             If Not Result Is Nothing Then
                 Dim CastData As TMDbLib.Objects.People.Person = g_Client.GetPersonAsync(castMember.Id).Result
                 If CastData.Birthday.HasValue Then
-                    Dim tmp = CastData.Birthday.Value
-                    Dim SearchString As String = CStr(tmp.Year)
+                    Dim SearchString As String = CStr(CastData.Birthday.Value.Year)
 
                     For Each item As String In Result.BirthYears
                         If item.StartsWith(SearchString) Then
@@ -387,7 +384,7 @@ Public Class clsProfilerData
             ' Voice and Uncredited are written in lower case, while Puppeteer is the fixed text
             ' "False".
             lSB.Append(String.Format("Voice=""{0}"" ", IsVoice.ToString.ToLower))
-            lSB.Append(String.Format("Uncredited=""{0}"" ", IsCredited.ToString.ToLower))
+            lSB.Append(String.Format("Uncredited=""{0}"" ", IsUncredited.ToString.ToLower))
             lSB.Append("Puppeteer=""False""/>")
 
             CastResult = lSB.ToString
@@ -484,10 +481,10 @@ Public Class clsProfilerData
         Dim CastResult As String = String.Empty
         Try
             Dim IsVoice As Boolean = False
-            Dim IsCredited As Boolean = False
+            Dim IsUncredited As Boolean = False
             Dim Role As String = castMember.Character.Replace("""", "&quot;")
             If Role.Trim.EndsWith("(uncredited)") Then
-                IsCredited = True
+                IsUncredited = True
                 Role = Role.Replace("(uncredited)", "").Trim
             End If
 
@@ -509,8 +506,7 @@ Public Class clsProfilerData
             If Not Result Is Nothing Then
                 Dim CastData As TMDbLib.Objects.People.Person = g_Client.GetPersonAsync(castMember.Id).Result
                 If CastData.Birthday.HasValue Then
-                    Dim tmp = CastData.Birthday.Value
-                    Dim SearchString As String = CStr(tmp.Year)
+                    Dim SearchString As String = CStr(CastData.Birthday.Value.Year)
 
                     For Each item As String In Result.BirthYears
                         If item.StartsWith(SearchString) Then
@@ -533,7 +529,7 @@ Public Class clsProfilerData
             lSB.Append(String.Format("Role=""{0}"" ", Role))
             lSB.Append("CreditedAs="""" ")
             lSB.Append(String.Format("Voice=""{0}"" ", IsVoice.ToString.ToLower))
-            lSB.Append(String.Format("Uncredited=""{0}"" ", IsCredited.ToString.ToLower))
+            lSB.Append(String.Format("Uncredited=""{0}"" ", IsUncredited.ToString.ToLower))
             lSB.Append("Puppeteer=""False""/>")
 
             CastResult = lSB.ToString

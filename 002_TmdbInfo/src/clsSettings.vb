@@ -15,13 +15,13 @@ Public Class clsSettings
     Public Shared SetOnTop As Boolean
     Public Shared UseDialog As Boolean
 
-    Private Const cTitles As String = "AllowAdultTitles"
-    Private Const cImages As String = "AllowAdultImages"
+    Private Const cAllowAdultTitles As String = "AllowAdultTitles"
+    Private Const cAllowAdultImages As String = "AllowAdultImages"
     Private Const cAllowUncredited As String = "AllowUncredited"
     Private Const cPrescreen As String = "Prescreen"
     Private Const cGuestDivider As String = "GuestDivider"
     Private Const cLetterboxdDelay As String = "LetterboxdDelay"
-    Private Const cMatchProfiler As String = "ProfilerFirst"
+    Private Const cProfilerFirst As String = "ProfilerFirst"
     Private Const cHideLetterboxd As String = "HideLetterboxd"
     Private Const cFlagPictures As String = "FlagPictures"
     Private Const cSetOnTop As String = "SetOnTop"
@@ -37,14 +37,14 @@ Public Class clsSettings
         Try
 
             With regKey
-                AllowAdultImages = CBool(.GetValue(cImages, "False"))
-                AllowAdultTitles = CBool(.GetValue(cTitles, "False"))
+                AllowAdultImages = CBool(.GetValue(cAllowAdultImages, "False"))
+                AllowAdultTitles = CBool(.GetValue(cAllowAdultTitles, "False"))
                 AllowUncredited = CBool(.GetValue(cAllowUncredited, "False"))
                 FlagPictures = CBool(.GetValue(cFlagPictures, "False"))
                 HideLetterboxd = CBool(.GetValue(cHideLetterboxd, "False"))
                 LetterboxdDelay = CInt(.GetValue(cLetterboxdDelay, 3000))
                 PreScreen = CBool(.GetValue(cPrescreen, "False"))
-                ProfilerFirst = CBool(.GetValue(cMatchProfiler, "False"))
+                ProfilerFirst = CBool(.GetValue(cProfilerFirst, "False"))
                 SearchMode = CInt(.GetValue(cSearchMode, clsSelection.eSelector.Contains))
                 SearchType = CInt(.GetValue(cSearchType, 0))
                 UseGuestDivider = CBool(.GetValue(cGuestDivider, "False"))
@@ -66,13 +66,13 @@ Public Class clsSettings
                 .SetValue(cFlagPictures, FlagPictures.ToString(), RegistryValueKind.String)
                 .SetValue(cGuestDivider, UseGuestDivider.ToString(), RegistryValueKind.String)
                 .SetValue(cHideLetterboxd, HideLetterboxd.ToString(), RegistryValueKind.String)
-                .SetValue(cImages, AllowAdultImages.ToString(), RegistryValueKind.String)
+                .SetValue(cAllowAdultImages, AllowAdultImages.ToString(), RegistryValueKind.String)
                 .SetValue(cLetterboxdDelay, LetterboxdDelay, RegistryValueKind.DWord)
-                .SetValue(cMatchProfiler, ProfilerFirst.ToString(), RegistryValueKind.String)
+                .SetValue(cProfilerFirst, ProfilerFirst.ToString(), RegistryValueKind.String)
                 .SetValue(cPrescreen, PreScreen.ToString(), RegistryValueKind.String)
                 .SetValue(cSearchMode, SearchMode, RegistryValueKind.DWord)
                 .SetValue(cSearchType, SearchType, RegistryValueKind.DWord)
-                .SetValue(cTitles, AllowAdultTitles.ToString(), RegistryValueKind.String)
+                .SetValue(cAllowAdultTitles, AllowAdultTitles.ToString(), RegistryValueKind.String)
                 .SetValue(cSetOnTop, SetOnTop.ToString(), RegistryValueKind.String)
                 .SetValue(cUseDialog, UseDialog.ToString(), RegistryValueKind.String)
                 .SetValue("InstallVersion", My.Application.Info.Version, RegistryValueKind.String)

@@ -29,16 +29,16 @@ Public Class clsUpdate
     End Function
 
     Public Shared Function CheckUpdate(assembly As Assembly) As String
-        Dim args() As String = assembly.FullName.Split(CChar(","))
+        Dim args() As String = assembly.FullName.Split(","c)
         Dim progName As String = args(0)
-        Dim v() As String = args(1).Split(CChar("="))(1).Split(CChar("."))
+        Dim v() As String = args(1).Split("="c)(1).Split("."c)
         Dim currentVersion As String = String.Join(".", {v(0), v(1), v(2)})
         Return CheckUpdate(progName, currentVersion)
     End Function
 
     Public Shared Function CheckUpdate() As String
-        Dim m_Version As Version = My.Application.Info.Version
-        Dim currentVersion As String = String.Format("{0}.{1}.{2}", m_Version.Major, m_Version.Minor, m_Version.Build)
+        Dim AppVersion As Version = My.Application.Info.Version
+        Dim currentVersion As String = String.Format("{0}.{1}.{2}", AppVersion.Major, AppVersion.Minor, AppVersion.Build)
         Return CheckUpdate(My.Application.Info.ProductName, currentVersion)
     End Function
 
@@ -74,9 +74,9 @@ Public Class clsUpdate
 
     Private Shared Function NewExists(ProgName As String, CurrentVersion As String) As Boolean
         Try
-            Dim arr() As String = CurrentVersion.Split(CChar("."))
+            Dim arr() As String = CurrentVersion.Split("."c)
 
-            Dim newVersionParts() As String = dict(ProgName).Split(CChar("."))
+            Dim newVersionParts() As String = dict(ProgName).Split("."c)
 
             If CInt(arr(0)) > CInt(newVersionParts(0)) Then Return False
             If CInt(arr(0)) < CInt(newVersionParts(0)) Then Return True
