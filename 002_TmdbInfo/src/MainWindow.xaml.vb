@@ -24,7 +24,7 @@ Class MainWindow
         InitializeComponent()
 
         g_Client = New TMDbLib.Client.TMDbClient(APIKey)
-        Dim config = g_Client.GetConfigAsync().Result
+        g_Client.GetConfigAsync().Wait()
 
     End Sub
 
@@ -69,7 +69,7 @@ Class MainWindow
             g_MapDataFile = Path.Combine(m_AppDataPath,
                                              "TmdbMapping.json")
 
-            Dim strDestinationFile As String = Path.Combine(My.Application.Info.DirectoryPath,
+            Dim strInitialDataFile As String = Path.Combine(My.Application.Info.DirectoryPath,
                                                             "InitialData.json")
 
             If Not Directory.Exists(m_AppDataPath) Then
@@ -77,7 +77,7 @@ Class MainWindow
             End If
 
             If Not File.Exists(g_MapDataFile) Then
-                File.Copy(strDestinationFile, g_MapDataFile)
+                File.Copy(strInitialDataFile, g_MapDataFile)
             End If
 
         Catch ex As Exception
@@ -154,7 +154,7 @@ Class MainWindow
 
     End Sub
 
-    Private Sub mnuGenreExclusions_Click(sender As Object, e As RoutedEventArgs) Handles mnuMovieGenreExclusions.Click
+    Private Sub mnuMovieGenreExclusions_Click(sender As Object, e As RoutedEventArgs) Handles mnuMovieGenreExclusions.Click
 
         Dim frmMovieGenres As New winMovieGenres
 

@@ -67,7 +67,6 @@ Public Class ucAllCast
 
             m_Table = New DataTable("Cast")
 
-            Dim columnIndex = New DataColumn(cID)
             Dim columnName = New DataColumn(cName)
             Dim columnRole = New DataColumn(cRole)
             Dim columnEpisodes = New DataColumn(cEpisodes, System.Type.GetType("System.Int32"))

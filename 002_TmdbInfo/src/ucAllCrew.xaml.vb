@@ -72,13 +72,13 @@ Public Class ucAllCrew
 
             m_Table = New DataTable("Crew")
 
-            Dim columnIndex = New DataColumn(cID)
+            Dim columnID = New DataColumn(cID)
             Dim columnOrder = New DataColumn(cOrder, System.Type.GetType("System.Int32"))
             Dim columnName = New DataColumn(cName)
             Dim columnJobs = New DataColumn(cJobs)
             Dim columnEpisodes = New DataColumn(cEpisodes, System.Type.GetType("System.Int32"))
 
-            m_Table.Columns.Add(columnIndex)
+            m_Table.Columns.Add(columnID)
             m_Table.Columns.Add(columnOrder)       'Als kolom toevoegen, anders wordt er bij sorteren gesorteerd op de volgorde waarin ze aan de lijst zijn toegevoegd
             m_Table.Columns.Add(columnName)
             m_Table.Columns.Add(columnEpisodes)

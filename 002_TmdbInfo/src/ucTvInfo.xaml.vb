@@ -224,8 +224,6 @@ Public Class ucTvInfo
 
       Dim lCompanies = m_Info.ProductionCompanies
 
-      Dim lShortInfo As New List(Of String)
-
 
       If lCompanies.Count > 0 Then
 

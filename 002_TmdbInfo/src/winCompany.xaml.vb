@@ -135,15 +135,15 @@ Public Class winCompany
 			m_Table = New DataTable
 
 			'Create the columns.
-			Dim tc As New DataColumn(cTitle)
-			Dim tc1 As New DataColumn(cID)
-			Dim tc2 As New DataColumn(cRelease, Type.GetType("System.Int32"))
-			Dim tc3 As New DataColumn([cType])
+			Dim colTitle As New DataColumn(cTitle)
+			Dim colID As New DataColumn(cID)
+			Dim colRelease As New DataColumn(cRelease, Type.GetType("System.Int32"))
+			Dim colType As New DataColumn([cType])
 
-			m_Table.Columns.Add(tc1)
-			m_Table.Columns.Add(tc)
-			m_Table.Columns.Add(tc2)
-			m_Table.Columns.Add(tc3)
+			m_Table.Columns.Add(colID)
+			m_Table.Columns.Add(colTitle)
+			m_Table.Columns.Add(colRelease)
+			m_Table.Columns.Add(colType)
 
 		Catch ex As Exception
 			clsError.ShowError(ex)
@@ -255,19 +255,18 @@ Public Class winCompany
 
 	Private Async Sub DiscoverMovies(PageNum As Integer)
 		Try
-			Dim lTvShows As SearchContainer(Of SearchMovie)
+			Dim lMovies As SearchContainer(Of SearchMovie)
 
 			Dim lList() As Integer = {m_ID}
-			lTvShows = Await modCommon.g_Client.DiscoverMoviesAsync.IncludeWithAllOfCompany(lList).Query(PageNum)
+			lMovies = Await modCommon.g_Client.DiscoverMoviesAsync.IncludeWithAllOfCompany(lList).Query(PageNum)
 
-			For i As Integer = 0 To lTvShows.Results.Count - 1
-				Dim lMovie As SearchMovie = lTvShows.Results(i)
+			For i As Integer = 0 To lMovies.Results.Count - 1
+				Dim lMovie As SearchMovie = lMovies.Results(i)
 
 				If Not m_IdList.Contains(CStr(lMovie.Id)) Then
 					m_IdList.Add(CStr(lMovie.Id))
 
 					Dim lTitle As String = lMovie.Title
-					Dim lOriginalTitle As String = lMovie.OriginalTitle
 					Dim lYear As Integer = 0
 
 					If lMovie.ReleaseDate.HasValue Then lYear = lMovie.ReleaseDate.Value.Year
@@ -282,7 +281,7 @@ Public Class winCompany
 				End If
 			Next
 
-			If PageNum < lTvShows.TotalPages Then DiscoverMovies(PageNum + 1) Else AddCount(m_MovieCount)
+			If PageNum < lMovies.TotalPages Then DiscoverMovies(PageNum + 1) Else AddCount(m_MovieCount)
 
 		Catch ex As Exception
 			clsError.ShowError(ex)
@@ -304,7 +303,6 @@ Public Class winCompany
 				Dim lTv As SearchTv = lTvShows.Results(i)
 
 				Dim lTitle As String = lTv.Name
-				Dim lOriginalTitle As String = lTv.OriginalName
 				Dim lYear As Integer = 0
 
 				If lTv.FirstAirDate.HasValue Then lYear = lTv.FirstAirDate.Value.Year

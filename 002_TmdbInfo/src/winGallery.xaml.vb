@@ -60,7 +60,6 @@ Public Class winGallery
     Private Sub DisplayImage(bitmap As BitmapImage, ic As Integer)
         Dispatcher.Invoke(Sub()
                               Try
-                                  ' Logic that uses bitmap goes here
                                   If ic < m_DataList.Count - 1 Then
                                       txtInfo.Text = $"Loading image {ic + 1} of {m_DataList.Count}."
                                   Else

@@ -75,29 +75,29 @@ Public Class winMovie
 
   Private Sub AddCast(CastMembers As List(Of Cast))
 
-    Dim impersonation As String
+    Dim commonName As String
     Dim uncredited As Boolean
-    Dim id As Integer
+    Dim birthYear As Integer
     Dim bcFlag As String
     Dim credas As String
 
     Try
 
-      For Each crewmember In CastMembers
+      For Each castmember In CastMembers
 
-        Dim temp = g_CommonNames.GetCommonName(crewmember.Name)
-        If temp.Count = 1 AndAlso temp(0).Split("|"c)(0) <> crewmember.Name Then
-          impersonation = temp(0).Split("|"c)(0)
-          credas = crewmember.Name
+        Dim commonNames = g_CommonNames.GetCommonName(castmember.Name)
+        If commonNames.Count = 1 AndAlso commonNames(0).Split("|"c)(0) <> castmember.Name Then
+          commonName = commonNames(0).Split("|"c)(0)
+          credas = castmember.Name
         Else
-          impersonation = crewmember.Name
+          commonName = castmember.Name
           credas = String.Empty
         End If
-        uncredited = crewmember.Character.ToLower.EndsWith("(uncredited)")
+        uncredited = castmember.Character.ToLower.EndsWith("(uncredited)")
         If clsSettings.AllowUncredited = True OrElse uncredited = False Then
-          id = GetBirthYear(impersonation, crewmember.Id)
+          birthYear = GetBirthYear(commonName, castmember.Id)
           bcFlag = String.Empty
-          If id > 0 Then
+          If birthYear > 0 Then
             bcFlag = "B"
           End If
           If credas <> String.Empty Then
@@ -106,14 +106,14 @@ Public Class winMovie
           With Me.m_CastDataTable
             Dim cr = .NewRow
             cr(cRowID) = .Rows.Count + 1
-            cr(cID) = crewmember.Id
-            cr(cName) = impersonation
-            cr(cFname) = ParseName(impersonation).FirstName
-            cr(cMname) = ParseName(impersonation).MiddleName
-            cr(cLName) = ParseName(impersonation).LastName
-            cr(cRole) = crewmember.Character
+            cr(cID) = castmember.Id
+            cr(cName) = commonName
+            cr(cFname) = ParseName(commonName).FirstName
+            cr(cMname) = ParseName(commonName).MiddleName
+            cr(cLName) = ParseName(commonName).LastName
+            cr(cRole) = castmember.Character
             cr(cUncredited) = uncredited
-            cr(cBirthYear) = id
+            cr(cBirthYear) = birthYear
             cr(cCredAs) = credas
             cr(cBC) = bcFlag
             .Rows.Add(cr)
@@ -130,25 +130,25 @@ Public Class winMovie
 
   Private Sub AddCrew(CrewMembers As List(Of TMDbLib.Objects.General.Crew))
 
-    Dim impersonation As String
+    Dim commonName As String
     Dim credas As String
-    Dim id As Integer
+    Dim birthYear As Integer
     Dim bcFlag As String
 
     Try
       For Each crewmember In CrewMembers
 
-        Dim temp = g_CommonNames.GetCommonName(crewmember.Name)
-        If temp.Count = 1 AndAlso temp(0).Split("|"c)(0) <> crewmember.Name Then
-          impersonation = temp(0).Split("|"c)(0)
+        Dim commonNames = g_CommonNames.GetCommonName(crewmember.Name)
+        If commonNames.Count = 1 AndAlso commonNames(0).Split("|"c)(0) <> crewmember.Name Then
+          commonName = commonNames(0).Split("|"c)(0)
           credas = crewmember.Name
         Else
-          impersonation = crewmember.Name
+          commonName = crewmember.Name
           credas = String.Empty
         End If
-        id = GetBirthYear(impersonation, crewmember.Id)
+        birthYear = GetBirthYear(commonName, crewmember.Id)
         bcFlag = String.Empty
-        If id > 0 Then
+        If birthYear > 0 Then
           bcFlag = "B"
         End If
         If credas <> String.Empty Then
@@ -158,15 +158,15 @@ Public Class winMovie
           Dim cr = .NewRow
           cr(cRowID) = .Rows.Count + 1
           cr(cID) = crewmember.Id
-          cr(cName) = impersonation
-          cr(cFname) = ParseName(impersonation).FirstName
-          cr(cMname) = ParseName(impersonation).MiddleName
-          cr(cLName) = ParseName(impersonation).LastName
+          cr(cName) = commonName
+          cr(cFname) = ParseName(commonName).FirstName
+          cr(cMname) = ParseName(commonName).MiddleName
+          cr(cLName) = ParseName(commonName).LastName
           cr(cDepartment) = crewmember.Department
           cr(cRole) = crewmember.Job
           cr(cOrder) = GetOrder(crewmember.Department)
           cr(cMatch) = CheckMatch(crewmember.Department, crewmember.Job)
-          cr(cBirthYear) = id
+          cr(cBirthYear) = birthYear
           cr(cCredAs) = credas
           cr(cBC) = bcFlag
           .Rows.Add(cr)
@@ -298,9 +298,9 @@ Public Class winMovie
         If win.DialogResult = True Then
           Dim selectedItem = win.SelectedItem
           Dim parsedname As New sParsedName With {
-            .FirstName = selected(3).ToString.Replace("'", "''"),
-            .MiddleName = selected(4).ToString.Replace("'", "''"),
-            .LastName = selected(5).ToString.Replace("'", "''")
+            .FirstName = selected(cFname).ToString.Replace("'", "''"),
+            .MiddleName = selected(cMname).ToString.Replace("'", "''"),
+            .LastName = selected(cLName).ToString.Replace("'", "''")
           }
           UpdateTable(m_CastDataTable, parsedname, selectedItem)
           UpdateTable(m_CrewDataTable, parsedname, selectedItem)
@@ -327,9 +327,9 @@ Public Class winMovie
         If win.DialogResult = True Then
           Dim selectedItem = win.SelectedItem
           Dim parsedname As New sParsedName With {
-            .FirstName = selected(3).ToString.Replace("'", "''"),
-            .MiddleName = selected(4).ToString.Replace("'", "''"),
-            .LastName = selected(5).ToString.Replace("'", "''")
+            .FirstName = selected(cFname).ToString.Replace("'", "''"),
+            .MiddleName = selected(cMname).ToString.Replace("'", "''"),
+            .LastName = selected(cLName).ToString.Replace("'", "''")
           }
           UpdateTable(m_CrewDataTable, parsedname, selectedItem)
           UpdateTable(m_CastDataTable, parsedname, selectedItem)
@@ -352,8 +352,7 @@ Public Class winMovie
   Private Sub FlagCastPictures()
     Try
       For Each drow As DataRow In m_CastDataTable.Rows
-        Dim id = CStr(drow(cID))
-        Dim person = g_Client.GetPersonAsync(CInt(id)).Result
+        Dim person = g_Client.GetPersonAsync(CInt(drow(cID))).Result
         ' The request runs on the worker; the bound row is written on the window's thread.
         Dispatcher.Invoke(Sub() drow(cHasPic) = (person.ProfilePath IsNot Nothing))
       Next
@@ -365,8 +364,7 @@ Public Class winMovie
   Private Sub FlagCrewPictures()
     Try
       For Each drow As DataRow In m_CrewDataTable.Rows
-        Dim id = CStr(drow(cID))
-        Dim person = g_Client.GetPersonAsync(CInt(id)).Result
+        Dim person = g_Client.GetPersonAsync(CInt(drow(cID))).Result
         ' The request runs on the worker; the bound row is written on the window's thread.
         Dispatcher.Invoke(Sub() drow(cHasPic) = (person.ProfilePath IsNot Nothing))
       Next
@@ -733,8 +731,7 @@ Public Class winMovie
       Images.ShowMovieImages(CInt(m_ID))
 
       If m_DetailMovie.Similar.TotalResults > 0 Then
-        Dim similarMovies = m_DetailMovie.Similar.Results
-        Me.Similar.Initialize(similarMovies)
+        Me.Similar.Initialize(m_DetailMovie.Similar.Results)
       Else
         tabSimilar.Visibility = Visibility.Collapsed
       End If

@@ -15,7 +15,7 @@ Public Class winPerson
     Private cMethods As PersonMethods = PersonMethods.MovieCredits Or PersonMethods.TvCredits
     Private m_DataTable As DataTable
     Private m_ID As Integer
-    Private m_IDMbId As String
+    Private m_ImdbId As String
     Private m_MovieCount As Integer
     Private m_Person As String
     Private m_TvCount As Integer
@@ -209,17 +209,17 @@ Public Class winPerson
     Private Sub Initialize()
         Try
             m_DataTable = New DataTable
-            Dim C1 As DataColumn = New DataColumn(cID)
-            Dim C2 As DataColumn = New DataColumn(cTitle)
-            Dim C3 As DataColumn = New DataColumn(cRole)
-            Dim C4 As DataColumn = New DataColumn(cYear, Type.GetType("System.Int32"))
-            Dim C5 As DataColumn = New DataColumn(cCredType)
+            Dim colID As DataColumn = New DataColumn(cID)
+            Dim colTitle As DataColumn = New DataColumn(cTitle)
+            Dim colRole As DataColumn = New DataColumn(cRole)
+            Dim colYear As DataColumn = New DataColumn(cYear, Type.GetType("System.Int32"))
+            Dim colCredType As DataColumn = New DataColumn(cCredType)
             With m_DataTable.Columns
-                .Add(C1)
-                .Add(C2)
-                .Add(C3)
-                .Add(C4)
-                .Add(C5)
+                .Add(colID)
+                .Add(colTitle)
+                .Add(colRole)
+                .Add(colYear)
+                .Add(colCredType)
             End With
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -273,8 +273,7 @@ Public Class winPerson
             strImage = String.Format("https://image.tmdb.org/t/p/h632/{0}", DetailPerson.ProfilePath)
 
             PortraitUri = New Uri(strImage)
-            Dim bi3 As ImageSource = New BitmapImage(PortraitUri)
-            imgPerson.Source = bi3
+            imgPerson.Source = New BitmapImage(PortraitUri)
 
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -291,14 +290,14 @@ Public Class winPerson
             If FindString.Length = 0 Then Exit Sub
 
             For k As Integer = grdTitles.SelectedIndex + 1 To grdTitles.Items.Count - 1
-                Dim Name As String = CStr(CType(grdTitles.Items.Item(k), DataRowView).Row.Item(1)).ToLower
+                Dim Title As String = CStr(CType(grdTitles.Items.Item(k), DataRowView).Row.Item(cTitle)).ToLower
                 Select Case cboSearch.SelectedIndex
                     Case 0 ' Equals
-                        FoundValue = (FindString = Name)
+                        FoundValue = (FindString = Title)
                     Case 1 ' StartsWith
-                        FoundValue = Name.StartsWith(FindString)
+                        FoundValue = Title.StartsWith(FindString)
                     Case 2 'Contains
-                        FoundValue = Name.Contains(FindString)
+                        FoundValue = Title.Contains(FindString)
                 End Select
 
                 If FoundValue Then
@@ -323,7 +322,7 @@ Public Class winPerson
     Private Sub txtName_MouseDown(sender As Object, e As Input.MouseButtonEventArgs) Handles txtName.MouseDown
         Try
             If Not e.ClickCount > 1 Then Exit Sub
-            Process.Start(String.Format("https://www.imdb.com/name/{0}/", m_IDMbId))
+            Process.Start(String.Format("https://www.imdb.com/name/{0}/", m_ImdbId))
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -356,7 +355,7 @@ Public Class winPerson
             Initialize()
             Dim Person As Person = g_Client.GetPersonAsync(m_ID, cMethods).Result
             m_Person = Person.Name
-            m_IDMbId = Person.ImdbId
+            m_ImdbId = Person.ImdbId
 
             Portrait(Person)
 

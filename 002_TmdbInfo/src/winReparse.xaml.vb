@@ -7,14 +7,14 @@ Public Class winReparse
     Public Property ColoredItems As New ObservableCollection(Of ColoredName)
     Private m_Table As DataTable
     Private m_RowID As Integer
-    Private m_Setecteditem As ColoredName
+    Private m_SelectedItem As ColoredName
     Private m_FullName As String
     ''' <summary>
     ''' Parsing alternatives
     ''' </summary>
     Public ReadOnly Property SelectedItem As ColoredName
         Get
-            Return Me.m_Setecteditem
+            Return Me.m_SelectedItem
         End Get
     End Property
     ''' <summary>
@@ -121,7 +121,7 @@ Public Class winReparse
     Private Sub lstParsing_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lstParsing.SelectionChanged
         Try
             If Me.lstParsing.SelectedIndex >= 0 Then
-                Me.m_Setecteditem = CType(Me.lstParsing.SelectedItem, ColoredName)
+                Me.m_SelectedItem = CType(Me.lstParsing.SelectedItem, ColoredName)
                 Me.btnOK.IsEnabled = True
             Else
                 Me.btnOK.IsEnabled = False

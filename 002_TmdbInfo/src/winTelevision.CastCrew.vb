@@ -76,9 +76,9 @@ Partial Public Class winTelevision
           ' Get current parsed name
           '
           Dim ParsedName As clsParser.sParsedName
-          ParsedName.FirstName = drv(2).ToString.Replace("'", "''")
-          ParsedName.MiddleName = drv(3).ToString.Replace("'", "''")
-          ParsedName.LastName = drv(4).ToString.Replace("'", "''")
+          ParsedName.FirstName = drv(cFname).ToString.Replace("'", "''")
+          ParsedName.MiddleName = drv(cMname).ToString.Replace("'", "''")
+          ParsedName.LastName = drv(cLName).ToString.Replace("'", "''")
 
           UpdateTable(m_CrewDataTable, ParsedName, SelectedItem)
 
@@ -119,9 +119,9 @@ Partial Public Class winTelevision
           ' Get current parsed name
           '
           Dim ParsedName As clsParser.sParsedName
-          ParsedName.FirstName = drv(2).ToString.Replace("'", "''")
-          ParsedName.MiddleName = drv(3).ToString.Replace("'", "''")
-          ParsedName.LastName = drv(4).ToString.Replace("'", "''")
+          ParsedName.FirstName = drv(cFname).ToString.Replace("'", "''")
+          ParsedName.MiddleName = drv(cMname).ToString.Replace("'", "''")
+          ParsedName.LastName = drv(cLName).ToString.Replace("'", "''")
 
           UpdateTable(m_CrewDataTable, ParsedName, SelectedItem)
 
