@@ -31,7 +31,7 @@ Public Class winError
     Private Function FilterErrorText(ErrorText As String) As String
         ' Splitting on CR alone leaves each later line starting with its LF, so the appended lines
         ' still break.
-        Dim xLines() As String = ErrorText.Split(Char.Parse(ControlChars.Cr))
+        Dim xLines() As String = ErrorText.Split(ControlChars.Cr)
         Dim sbErrorText As New StringBuilder
 
         ' Split always returns at least one element, so the exception type and message line is
