@@ -37,11 +37,11 @@ Public Class clsTopmost
 
                 If lstWin.Count > 0 Then
 
-                    Dim p As Window = CType(win.Tag, Window)
+                    Dim ParentWindow As Window = CType(win.Tag, Window)
 
-                    If Not p Is Nothing Then
-                        p.Topmost = clsSettings.SetOnTop
-                        AddHandler p.Closing, AddressOf winClosing
+                    If Not ParentWindow Is Nothing Then
+                        ParentWindow.Topmost = clsSettings.SetOnTop
+                        AddHandler ParentWindow.Closing, AddressOf winClosing
                     End If
 
                 End If

@@ -79,16 +79,16 @@ Public Class clsTvSearch
                                    If g_Abort Then
                                        Exit For
                                    End If
-                                   Dim cSearch As SearchContainer(Of SearchTv) = g_Client.SearchTvShowAsync(TitlePart, page, True, 0).Result
-                                   If page > cSearch.TotalPages Then
+                                   Dim container As SearchContainer(Of SearchTv) = g_Client.SearchTvShowAsync(TitlePart, page, True, 0).Result
+                                   If page > container.TotalPages Then
                                        Exit For
                                    End If
 
-                                   For cidx As Integer = 0 To cSearch.Results.Count - 1
+                                   For cidx As Integer = 0 To container.Results.Count - 1
                                        If g_Abort Then
                                            Exit For
                                        End If
-                                       Dim ShowSearch As SearchTv = cSearch.Results(cidx)
+                                       Dim ShowSearch As SearchTv = container.Results(cidx)
                                        Dim Selected As Boolean
 
                                        Dim Title As String = ShowSearch.Name.ToLower

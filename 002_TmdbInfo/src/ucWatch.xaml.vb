@@ -50,7 +50,7 @@ Public Class ucWatch
     Private Sub ShowProviders(ByVal StreamProviders As SingleResultContainer(Of Dictionary(Of String, WatchProviders)))
         Try
 
-            Dim thinspace = ChrW(8199)
+            Dim figureSpace = ChrW(8199)
 
             spProviders.Children.Clear()
             Dim StringList As New Text.StringBuilder
@@ -63,7 +63,7 @@ Public Class ucWatch
                     StringList.Clear()
                     Dim ProviderList As New List(Of String)
                     For Each provider As WatchProviderItem In pr.Ads
-                        ProviderList.Add(provider.ProviderName.Replace(" ", thinspace))
+                        ProviderList.Add(provider.ProviderName.Replace(" ", figureSpace))
                     Next
                     StringList.Append(String.Join(", ", ProviderList.ToArray))
                     Dim ctl As New ucWatchType(ucWatchType.eWatchType.Ads)
@@ -75,7 +75,7 @@ Public Class ucWatch
                     StringList.Clear()
                     Dim ProviderList As New List(Of String)
                     For Each provider As WatchProviderItem In pr.Buy
-                        ProviderList.Add(provider.ProviderName.Replace(" ", thinspace))
+                        ProviderList.Add(provider.ProviderName.Replace(" ", figureSpace))
                     Next
                     StringList.Append(String.Join(", ", ProviderList.ToArray))
                     Dim ctl As New ucWatchType(ucWatchType.eWatchType.Buy)
@@ -87,7 +87,7 @@ Public Class ucWatch
                     StringList.Clear()
                     Dim ProviderList As New List(Of String)
                     For Each provider As WatchProviderItem In pr.FlatRate
-                        ProviderList.Add(provider.ProviderName.Replace(" ", thinspace))
+                        ProviderList.Add(provider.ProviderName.Replace(" ", figureSpace))
                     Next
                     StringList.Append(String.Join(", ", ProviderList.ToArray))
                     Dim ctl As New ucWatchType(ucWatchType.eWatchType.Sub)
@@ -99,7 +99,7 @@ Public Class ucWatch
                     StringList.Clear()
                     Dim ProviderList As New List(Of String)
                     For Each provider As WatchProviderItem In pr.Free
-                        ProviderList.Add(provider.ProviderName.Replace(" ", thinspace))
+                        ProviderList.Add(provider.ProviderName.Replace(" ", figureSpace))
                     Next
                     StringList.Append(String.Join(", ", ProviderList.ToArray))
                     Dim ctl As New ucWatchType(ucWatchType.eWatchType.Free)
